@@ -100,6 +100,7 @@ Public Class ClientConnect
                                     cmd1.ExecuteNonQuery()
                                     InsertCode17 = InsertCode17 & "order:" & wCode
                                 End If
+                                dsets1.Tables("work_table").Clear()
                                 '次の得意先を検索
                                 j = K
                             Loop
