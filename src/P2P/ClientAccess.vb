@@ -45,7 +45,7 @@ Public Class ClientAccess
             Try
                 'クライアントからの読み込みを行う
                 ReDim byteTemp(CliSock.ReceiveBufferSize)
-                nStream.Read(byteTemp, 0, CliSock.ReceiveBufferSize)
+                If nStream.Read(byteTemp, 0, CliSock.ReceiveBufferSize) = 0 Then Exit Do
 
                 If objForm.[Continue] = False Then Exit Do
 
@@ -124,7 +124,7 @@ Public Class ClientAccess
                 'クライアントに見せるためのデータリストを作成
                 strDataList = cat
                 For i = 0 To dt.Rows.Count - 1
-                    strDataList = strDataList & "(" & dt.Rows(i)("得意先コード") & ",'" & dt.Rows(i)("得意先名") & "')"
+                    strDataList = strDataList & "(" & dt.Rows(i)("得意先コード") & ",'" & Replace(dt.Rows(i)("得意先名"), "'", "''") & "')"
                 Next i
 
             Case "order:"
@@ -134,10 +134,12 @@ Public Class ClientAccess
                 Do While j > 0
                     s = "SELECT 受注.受注コード, 受注.得意先コード, 受注.受注日, 商品.商品名, 受注明細.単価, 受注明細.数量, 受注明細.割引 FROM 商品"
                     s = s & " INNER JOIN (受注 INNER JOIN 受注明細 ON 受注.受注コード = 受注明細.受注コード) ON 商品.商品コード = 受注明細.商品コード"
-                    s = s & " WHERE 受注.得意先コード = " & Mid(data, 1, j - 1)
+                    s = s & " WHERE 受注.得意先コード = ?"
 
                     'コマンドテキストをcmd1にセット
                     cmd1.CommandText = s
+                    cmd1.Parameters.Clear()
+                    cmd1.Parameters.AddWithValue("?", Mid(data, 1, j - 1))
                     'データセットを作成
                     da.SelectCommand = cmd1
                     da.Fill(dsets1, "DataTableDetail")
@@ -147,10 +149,12 @@ Public Class ClientAccess
 
                 s = "SELECT 受注.受注コード, 受注.得意先コード, 受注.受注日, 商品.商品名, 受注明細.単価, 受注明細.数量, 受注明細.割引 FROM 商品"
                 s = s & " INNER JOIN (受注 INNER JOIN 受注明細 ON 受注.受注コード = 受注明細.受注コード) ON 商品.商品コード = 受注明細.商品コード"
-                s = s & " WHERE 受注.得意先コード = " & data
+                s = s & " WHERE 受注.得意先コード = ?"
 
                 'コマンドテキストをcmd1にセット
                 cmd1.CommandText = s
+                cmd1.Parameters.Clear()
+                cmd1.Parameters.AddWithValue("?", data)
                 'データセットを作成
                 da.SelectCommand = cmd1
                 da.Fill(dsets1, "DataTableDetail")
@@ -162,7 +166,7 @@ Public Class ClientAccess
                 For i = 0 To dt.Rows.Count - 1
                     strDataList &= "insert into wOrder (受注コード,得意先コード,受注日,商品名,単価,数量,割引)"
                     strDataList = strDataList & " values (" & dt.Rows(i)("受注コード") & "," & dt.Rows(i)("得意先コード") & ",'"
-                    strDataList = strDataList & dt.Rows(i)("受注日") & "','" & dt.Rows(i)("商品名") & "',"
+                    strDataList = strDataList & dt.Rows(i)("受注日") & "','" & Replace(dt.Rows(i)("商品名"), "'", "''") & "',"
                     strDataList = strDataList & dt.Rows(i)("単価") & "," & dt.Rows(i)("数量") & "," & dt.Rows(i)("割引") & ") "
                 Next
 

@@ -43,8 +43,9 @@ Public Class ClientConnect
         Dim da As New System.Data.OleDb.OleDbDataAdapter
 
 
-        Dim temp, s, InsertCode17, wCode As String
-        Dim i, j, K As Integer
+        Dim temp, s, InsertCode17, wCode, wName As String
+        Dim i, j, K, n As Integer
+        Dim m As RegularExpressions.Match
 
 
         '-------------------------------------------------
@@ -58,13 +59,14 @@ Public Class ClientConnect
                 ReDim recv_bytes(81920)
 
                 '読込み
-                If nStream.Read(recv_bytes, 0, 81920) = 0 Then Exit Do
+                n = nStream.Read(recv_bytes, 0, 81920)
+                If n = 0 Then Exit Do
 
                 If InStr(1, Encoding.Unicode.GetString(recv_bytes), "sysmess : svr shutdown") Then
                     '  処理中：サーバーがサービスを停止しました
                     Exit Do
                 Else
-                    s = Encoding.Unicode.GetString(recv_bytes)
+                    s = Encoding.Unicode.GetString(recv_bytes, 0, n)
                     If s = "" Then Exit Do
                     temp = Left(s, 6)
                     s = Mid(s, 7)
@@ -82,7 +84,9 @@ Public Class ClientConnect
                             Do While j > 0
                                 K = InStr(j + 1, s, ",")
                                 wCode = Mid(s, j + 1, K - j - 1)
-                                cmd1.CommandText = "SELECT 得意先コード from wTokuisaki WHERE 得意先コード=" & wCode
+                                cmd1.CommandText = "SELECT 得意先コード from wTokuisaki WHERE 得意先コード=?"
+                                cmd1.Parameters.Clear()
+                                cmd1.Parameters.AddWithValue("?", wCode)
                                 da.SelectCommand = cmd1
                                 da.Fill(dsets1, "work_table")
                                 K = InStr(j + 1, s, "(")
@@ -92,11 +96,15 @@ Public Class ClientConnect
                                     temp = "insert into wTokuisaki " & _
                                            "(得意先コード,得意先名)"
                                     If K > 0 Then
-                                        temp = temp & " values " & Mid(s, j, K - j)
+                                        wName = Mid(s, j, K - j)
                                     Else
-                                        temp = temp & " values " & Mid(s, j)
+                                        wName = Mid(s, j)
                                     End If
-                                    cmd1.CommandText = temp
+                                    '「(コード,'名前')」から名前を取り出す
+                                    wName = Mid(wName, Len(wCode) + 4, Len(wName) - Len(wCode) - 5).Replace("''", "'")
+                                    '得意先コードのパラメータに続けて名前を渡す
+                                    cmd1.CommandText = temp & " values (?,?)"
+                                    cmd1.Parameters.AddWithValue("?", wName)
                                     cmd1.ExecuteNonQuery()
                                     InsertCode17 = InsertCode17 & "order:" & wCode
                                 End If
@@ -118,14 +126,22 @@ Public Class ClientConnect
                             'データベースの得意先コードが同じ得意先の
                             '受注情報のレコードを更新
 
+                            '受け取った insert 文の値だけをパラメータとして登録する
                             j = InStr(s, "insert")
                             Do While j > 0
                                 K = InStr(j + 6, s, "insert")
                                 If K > 0 Then
-                                    cmd1.CommandText = Mid(s, j, K - j)  '受注情報
+                                    temp = Mid(s, j, K - j)  '受注情報
                                 Else
-                                    cmd1.CommandText = Mid(s, j)  '受注情報
+                                    temp = Mid(s, j)  '受注情報
                                 End If
+                                m = RegularExpressions.Regex.Match(temp, "^(insert into wOrder \(受注コード,得意先コード,受注日,商品名,単価,数量,割引\) values )\(([^,']+),([^,']+),'((?:[^']|'')*)','((?:[^']|'')*)',([^,']+),([^,']+),([^,']+)\) *$")
+                                If Not m.Success Then Throw New FormatException(temp)
+                                cmd1.CommandText = m.Groups(1).Value & "(?,?,?,?,?,?,?)"
+                                cmd1.Parameters.Clear()
+                                For i = 2 To 8
+                                    cmd1.Parameters.AddWithValue("?", m.Groups(i).Value.Replace("''", "'"))
+                                Next
                                 cmd1.ExecuteNonQuery()
                                 j = K
                             Loop
@@ -133,6 +149,7 @@ Public Class ClientConnect
                             s = "SELECT DISTINCT 受注コード, 得意先名, 受注日, 商品名, 単価, 数量, 割引"
                             s &= " FROM wTokuisaki INNER JOIN wOrder ON wTokuisaki.得意先コード = wOrder.得意先コード"
                             cmd1.CommandText = s
+                            cmd1.Parameters.Clear()
                             da.SelectCommand = cmd1
 
                             Dim dtable As System.Data.DataTable
@@ -152,7 +169,7 @@ Public Class ClientConnect
                                     dt.Rows(i)("受注日") & " " & dt.Rows(i)("商品名") & " \" & _
                                     dt.Rows(i)("単価") & " " & dt.Rows(i)("数量") & "個 " & _
                                     dt.Rows(i)("割引") & "%割引"
-                                objForm.ListBox2.Items.Add(s)
+                                objForm.ListBox2.BeginInvoke(New Func(Of Object, Integer)(AddressOf objForm.ListBox2.Items.Add), s)
                             Next
 
                         Case Else

@@ -134,15 +134,18 @@ Public Class Form1
         msg = "uname:" + Trim(txtSend.Text)
         bytes = System.Text.Encoding.Unicode.GetBytes(msg)
 
-        For kgk = 0 To ClientConnects.Count - 1
-            Try
-                ' Items are late-bound. A failing peer is skipped so the query still reaches the
-                ' rest.
-                ns = ClientConnects.Item(kgk).ConSock.GetStream
-                ns.Write(bytes, 0, bytes.Length)
-            Catch
-            End Try
-        Next kgk
+        ' Before the first user list arrives, there is no peer to ask yet.
+        If Not ClientConnects Is Nothing Then
+            For kgk = 0 To ClientConnects.Count - 1
+                Try
+                    ' Items are late-bound. A failing peer is skipped so the query still reaches the
+                    ' rest.
+                    ns = ClientConnects.Item(kgk).ConSock.GetStream
+                    ns.Write(bytes, 0, bytes.Length)
+                Catch
+                End Try
+            Next kgk
+        End If
 
         '=============================================
         ' Textクリア
@@ -182,16 +185,16 @@ Public Class Form1
             Try
                 ' The array has ReceiveBufferSize + 1 elements and is newly zeroed on each pass.
                 ' The decoded string therefore carries trailing NUL characters. Each Read is
-                ' handled as one whole message.
+                ' handled as one whole message. Zero bytes mean the host closed the connection.
                 Dim bytes(TcpHost.ReceiveBufferSize) As Byte
                 Dim pnt As Integer
                 Dim tmp As Integer
-                NNStream.Read(bytes, 0, TcpHost.ReceiveBufferSize)
+                If NNStream.Read(bytes, 0, TcpHost.ReceiveBufferSize) = 0 Then Exit Do
                 '=============================================
                 ' 切断通知を受け取る
                 '=============================================
                 If InStr(1, System.Text.Encoding.Unicode.GetString(bytes), "sysmess : svr shutdown") <> 0 Then
-                    ListBox1.Items.Add("サーバーから切断されました")
+                    ListBox1.BeginInvoke(New Func(Of Object, Integer)(AddressOf ListBox1.Items.Add), "サーバーから切断されました")
                     Exit Do
                 End If
                 '=============================================
@@ -228,7 +231,7 @@ Public Class Form1
                         '=============================================
                         ' ListBox1に接続クライアントリスト追加
                         '=============================================
-                        ListBox1.Items.Add("[ユーザー名]" & cli_param(UBound(cli_param)).cli_user & " [アドレス]" & cli_param(UBound(cli_param)).cli_ip & " [ポート]" & cli_param(UBound(cli_param)).cli_port)
+                        ListBox1.BeginInvoke(New Func(Of Object, Integer)(AddressOf ListBox1.Items.Add), "[ユーザー名]" & cli_param(UBound(cli_param)).cli_user & " [アドレス]" & cli_param(UBound(cli_param)).cli_ip & " [ポート]" & cli_param(UBound(cli_param)).cli_port)
                     Loop
                     ' Once any earlier list exists, only the last parsed entry gets a new
                     ' connection. The first list connects to every entry through ConnectAllClient.
@@ -245,7 +248,7 @@ Public Class Form1
                     '=============================================
                     ' 通常データの場合、ListBox1に出力
                     '=============================================
-                    ListBox1.Items.Add(System.Text.Encoding.Unicode.GetString(bytes))
+                    ListBox1.BeginInvoke(New Func(Of Object, Integer)(AddressOf ListBox1.Items.Add), System.Text.Encoding.Unicode.GetString(bytes))
                 End If
             Catch
                 ' Any read or parse error ends the loop, and the host connection is then closed.
@@ -273,7 +276,7 @@ Public Class Form1
             ' 再度起動
             '=============================================
             PortNumber = 48127 * (Second(Now) / 100) + 1024
-            lblPort.Text = PortNumber
+            lblPort.BeginInvoke(New MethodInvoker(Sub() lblPort.Text = PortNumber))
             Tlistener = New TcpListener(PortNumber)
             Tlistener.Start()
         End Try
@@ -359,13 +362,15 @@ Public Class Form1
             Catch
             End Try
         Next kgk
-        For kgk = 0 To ClientConnects.Count - 1
-            Try
-                ClientConnects.Item(kgk).nStream.Close()
-                ClientConnects.Item(kgk).ConSock.Close()
-            Catch
-            End Try
-        Next kgk
+        If Not ClientConnects Is Nothing Then
+            For kgk = 0 To ClientConnects.Count - 1
+                Try
+                    ClientConnects.Item(kgk).nStream.Close()
+                    ClientConnects.Item(kgk).ConSock.Close()
+                Catch
+                End Try
+            Next kgk
+        End If
         TcpHost.Close()
         NNStream.Close()
         ' TcpCli holds the last accepted connection, which here is the dummy one.

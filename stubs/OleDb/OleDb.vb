@@ -48,15 +48,33 @@ Namespace System.Data.OleDb
         End Property
 
         ' "?" parameters are bound by their position.
-        Public ReadOnly Property Parameters As Mono.Data.Sqlite.SqliteParameterCollection
+        Public ReadOnly Property Parameters As OleDbParameterCollection
             Get
-                Return Sqlite.Parameters
+                Return New OleDbParameterCollection(Sqlite.Parameters)
             End Get
         End Property
 
         Public Function ExecuteNonQuery() As Integer
             Return Sqlite.ExecuteNonQuery()
         End Function
+    End Class
+
+    ' Like Jet, it binds parameters by their order and ignores their names, so that several may
+    ' share the name "?".
+    Public Class OleDbParameterCollection
+        Private ReadOnly Sqlite As Mono.Data.Sqlite.SqliteParameterCollection
+
+        Friend Sub New(ByVal parameters As Mono.Data.Sqlite.SqliteParameterCollection)
+            Sqlite = parameters
+        End Sub
+
+        Public Sub AddWithValue(ByVal parameterName As String, ByVal value As Object)
+            Sqlite.Add(New Mono.Data.Sqlite.SqliteParameter With {.Value = value})
+        End Sub
+
+        Public Sub Clear()
+            Sqlite.Clear()
+        End Sub
     End Class
 
     Public Class OleDbDataAdapter

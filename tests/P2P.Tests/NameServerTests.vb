@@ -47,6 +47,23 @@ Public Class NameServerTests
     End Sub
 
     <Fact>
+    Public Sub APeerStopsReadingWhenTheNameServerClosesWithoutNotice()
+        Dim server As New TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        Dim f As Form1 = Peers.Start()
+        Try
+            Find(Of Label)(f, "lblHPort").Text = CType(server.LocalEndpoint, Net.IPEndPoint).Port
+            Click(f, "btnConnect")
+            server.AcceptTcpClient().Close()
+            Assert.True(PrivateThread(f, "HostThread").Join(5000))
+            Assert.Empty(Lines(f, "ListBox1"))
+        Finally
+            server.Stop()
+            Peers.Close(f)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EachPeerShowsWhenTheNameServerStops()
         Dim server As Process = StartNameServer()
         Dim a As Form1 = Peers.Connect(), b As Form1 = Peers.Connect()

@@ -12,7 +12,9 @@ Public Module Peers
     Private LastStart As Integer = -1
 
     ' Form1 takes its port from the second of the clock: each peer starts in a second of its own.
+    ' Controls refuse other threads, as Windows Forms' own check makes them under a debugger.
     Public Function Start() As Form1
+        Control.CheckForIllegalCrossThreadCalls = True
         Do While Second(Now) = LastStart
             Thread.Sleep(20)
         Loop
