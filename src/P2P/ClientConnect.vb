@@ -43,7 +43,7 @@ Public Class ClientConnect
         Dim da As New System.Data.OleDb.OleDbDataAdapter
 
 
-        Dim temp, s, InsertCode17, wCode, wName As String
+        Dim temp, s, InsertCode, wCode, wName As String
         Dim i, j, K, n As Integer
         Dim m As RegularExpressions.Match
 
@@ -52,7 +52,7 @@ Public Class ClientConnect
         '対象テーブルをデータセットに取り込み読込む
         Dim dsets1 As New DataSet
         nStream = ConSock.GetStream    '出力ストリーム
-        Dim send_bytes, recv_bytes As [Byte]()
+        Dim send_bytes, recv_bytes As Byte()
 
         Do
             Try
@@ -80,7 +80,7 @@ Public Class ClientConnect
                             '登録した場合は得意先コードに「order:」を付加して
                             '相手に返す。
                             j = InStr(s, "(")
-                            InsertCode17 = "" '登録した得意先コードを格納する文字列
+                            InsertCode = "" '登録した得意先コードを格納する文字列
                             Do While j > 0
                                 K = InStr(j + 1, s, ",")
                                 wCode = Mid(s, j + 1, K - j - 1)
@@ -106,7 +106,7 @@ Public Class ClientConnect
                                     cmd1.CommandText = temp & " values (?,?)"
                                     cmd1.Parameters.AddWithValue("?", wName)
                                     cmd1.ExecuteNonQuery()
-                                    InsertCode17 = InsertCode17 & "order:" & wCode
+                                    InsertCode = InsertCode & "order:" & wCode
                                 End If
                                 dsets1.Tables("work_table").Clear()
                                 '次の得意先を検索
@@ -114,8 +114,8 @@ Public Class ClientConnect
                             Loop
 
                             '結果をソケットを介してサーバーに返す
-                            If InsertCode17 <> "" Then
-                                send_bytes = Encoding.Unicode.GetBytes(InsertCode17)
+                            If InsertCode <> "" Then
+                                send_bytes = Encoding.Unicode.GetBytes(InsertCode)
                                 nStream.Write(send_bytes, 0, send_bytes.Length)
                             End If
 
