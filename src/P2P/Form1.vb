@@ -127,7 +127,7 @@ Public Class Form1
         '=============================================
         ' クライアントコネクトへの送信処理
         '=============================================
-        Dim kgk As Integer
+        Dim i As Integer
         Dim bytes As Byte()
         Dim msg As String
         Dim ns As NetworkStream
@@ -136,15 +136,15 @@ Public Class Form1
 
         ' Before the first user list arrives, there is no peer to ask yet.
         If Not ClientConnects Is Nothing Then
-            For kgk = 0 To ClientConnects.Count - 1
+            For i = 0 To ClientConnects.Count - 1
                 Try
                     ' Items are late-bound. A failing peer is skipped so the query still reaches the
                     ' rest.
-                    ns = ClientConnects.Item(kgk).ConSock.GetStream
+                    ns = ClientConnects.Item(i).ConSock.GetStream
                     ns.Write(bytes, 0, bytes.Length)
                 Catch
                 End Try
-            Next kgk
+            Next i
         End If
 
         '=============================================
@@ -290,9 +290,9 @@ Public Class Form1
 
             If [Continue] = False Then Exit Do
 
-            Dim kgk As Integer
-            kgk = ClientAccesses.Add(New ClientAccess(TcpCli, Me))
-            ClientAccesses.Item(kgk).CAStart()
+            Dim i As Integer
+            i = ClientAccesses.Add(New ClientAccess(TcpCli, Me))
+            ClientAccesses.Item(i).CAStart()
         Loop
     End Sub
     '****************************************************************************************
@@ -326,14 +326,14 @@ Public Class Form1
     ' 終了処理
     '****************************************************************************************
     Private Sub end_func()
-        Dim scress As TcpClient
-        Dim kgk As Integer
+        Dim dummy As TcpClient
+        Dim i As Integer
         Dim bytes As Byte()
 
         '=============================================
         ' スレッドのシャットダウンフラグセット
         '=============================================
-        scress = New TcpClient
+        dummy = New TcpClient
         ' The flag must be set before the dummy connection. Otherwise the listener would register
         ' that connection as a peer.
         [Continue] = False
@@ -341,8 +341,8 @@ Public Class Form1
         ' ダミープロセスを起動し、リスナースレッドを
         ' ループから脱出させる
         '=============================================
-        scress.Connect("localhost", PortNumber)
-        scress.Close()
+        dummy.Connect("localhost", PortNumber)
+        dummy.Close()
 
         '=============================================
         ' リスナーの停止
@@ -354,22 +354,22 @@ Public Class Form1
         ' メッセージを送る
         '=============================================
         bytes = System.Text.Encoding.Unicode.GetBytes("sysmess : svr shutdown")
-        For kgk = 0 To ClientAccesses.Count - 1
+        For i = 0 To ClientAccesses.Count - 1
             Try
-                ClientAccesses.Item(kgk).nStream.Write(bytes, 0, bytes.Length)
-                ClientAccesses.Item(kgk).nStream.Close()
-                ClientAccesses.Item(kgk).CliSock.Close()
+                ClientAccesses.Item(i).nStream.Write(bytes, 0, bytes.Length)
+                ClientAccesses.Item(i).nStream.Close()
+                ClientAccesses.Item(i).CliSock.Close()
             Catch
             End Try
-        Next kgk
+        Next i
         If Not ClientConnects Is Nothing Then
-            For kgk = 0 To ClientConnects.Count - 1
+            For i = 0 To ClientConnects.Count - 1
                 Try
-                    ClientConnects.Item(kgk).nStream.Close()
-                    ClientConnects.Item(kgk).ConSock.Close()
+                    ClientConnects.Item(i).nStream.Close()
+                    ClientConnects.Item(i).ConSock.Close()
                 Catch
                 End Try
-            Next kgk
+            Next i
         End If
         TcpHost.Close()
         NNStream.Close()
